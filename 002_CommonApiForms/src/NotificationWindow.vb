@@ -27,7 +27,7 @@ Public Class NotificationWindow
         Notify("Application will close.", "Installer", ToolTipIcon.Info)
         ' Close raises Closed, which hides the tray icon before Application.Exit runs.
         Me.Close()
-        Application.Exit()
+        System.Windows.Forms.Application.Exit()
     End Sub
 
     Private Sub NotifyIcon1_DoubleClick(sender As Object, e As EventArgs) Handles NotifyIcon1.DoubleClick
