@@ -197,9 +197,9 @@ Public Class FTPManager
         Dim payloadParser As New PayloadParser
 
 
-        Dim dataFilename As String = "\data.json"
-        If dataPath.EndsWith("\data.json") Then
-            dataPath = dataPath.Replace("\data.json", "")
+        Dim dataFilename As String = "/data.json"
+        If dataPath.EndsWith("/data.json") Then
+            dataPath = dataPath.Replace("/data.json", "")
         End If
         Dim currentPayload As RclPayload = payloadParser.Load(dataPath & dataFilename, False, False)
         Dim tempPayloadVersion = ""
@@ -218,8 +218,8 @@ Public Class FTPManager
         End If
 
 
-        If Not Directory.Exists("files\temp") Then Directory.CreateDirectory("files\temp")
-        If Not Directory.Exists("files\temp\data") Then Directory.CreateDirectory("files\temp\data")
+        If Not Directory.Exists("files/temp") Then Directory.CreateDirectory("files/temp")
+        If Not Directory.Exists("files/temp/data") Then Directory.CreateDirectory("files/temp/data")
         Dim fileServices As FileSystem.FileServices = Nothing
         If System.IO.File.Exists(dataPath & _filters) Then
             fileServices = New FileSystem.FileServices(dataPath, dataPath & _filters, False, False)
@@ -237,7 +237,7 @@ Public Class FTPManager
             End If
 
         End If
-        fileServices.deleteAllFilesAndSubfolders("files\temp\")
+        fileServices.deleteAllFilesAndSubfolders("files/temp/")
         For Each Service As RclService In currentPayload.Services
             For Each [App] As RclServiceApp In Service.Applications
                 If Not String.IsNullOrEmpty(AppName) Then
@@ -247,9 +247,9 @@ Public Class FTPManager
                     End If
                 End If
 
-                Dim appDir As String = "files\temp\data\" & [App].Name
-                Dim payloadDir As String = "files\temp\"
-                If Not IsInsideFolder("files\temp\data\", appDir) Then
+                Dim appDir As String = "files/temp/data/" & [App].Name
+                Dim payloadDir As String = "files/temp/"
+                If Not IsInsideFolder("files/temp/data/", appDir) Then
                     Debugger.Log("ERROR >> Project cannot be uploaded")
                     Return False
                 End If
@@ -261,7 +261,7 @@ Public Class FTPManager
                 Dim soucePhysicalPath As String = [App].Source
                 Dim resolvedSourcePath As String = fileServices.resolvePath(soucePhysicalPath, GlobalConfiguration.ProjectPath)
                 If uploadtype = FTPManager.UploadType.Application Or uploadtype = FTPManager.UploadType.Project Then
-                    fileServices.copyFolder(soucePhysicalPath, appDir, False, True)
+                    fileServices.copyFolder(resolvedSourcePath, appDir, False, True)
                 End If
 
                 If Not [App].Config = "" Then
@@ -269,7 +269,7 @@ Public Class FTPManager
                         Debugger.Log("ERROR >> Project cannot be uploaded")
                         Return False
                     End If
-                    Dim config = payloadParser.loadConfig(dataPath & "\" & [App].Config, False)
+                    Dim config = payloadParser.loadConfig(dataPath & "/" & [App].Config, False)
                     Dim cfgData As Object = config.Serialize
                     System.IO.File.WriteAllText(payloadDir & [App].Config, cfgData)
                 End If
@@ -287,9 +287,9 @@ Public Class FTPManager
                         Continue For
                     End If
                 End If
-                Dim appDir As String = New DirectoryInfo("files\temp\data\" & webApp.Name).FullName
-                Dim payloadDir As String = New DirectoryInfo("files\temp\").FullName
-                If Not IsInsideFolder("files\temp\data\", appDir) Then
+                Dim appDir As String = New DirectoryInfo("files/temp/data/" & webApp.Name).FullName
+                Dim payloadDir As String = New DirectoryInfo("files/temp/").FullName
+                If Not IsInsideFolder("files/temp/data/", appDir) Then
                     Debugger.Log("ERROR >> Project cannot be uploaded")
                     Return False
                 End If
@@ -309,7 +309,7 @@ Public Class FTPManager
                         Debugger.Log("ERROR >> Project cannot be uploaded")
                         Return False
                     End If
-                    Dim config = payloadParser.loadConfig(dataPath & "\" & webApp.Config, False)
+                    Dim config = payloadParser.loadConfig(dataPath & "/" & webApp.Config, False)
                     Dim cfgData As Object = config.Serialize
                     System.IO.File.WriteAllText(payloadDir & webApp.Config, cfgData)
                 End If
@@ -325,9 +325,9 @@ Public Class FTPManager
                     Continue For
                 End If
             End If
-            Dim appDir As String = New DirectoryInfo("files\temp\data\" & app.Name).FullName
-            Dim payloadDir As String = New DirectoryInfo("files\temp\").FullName
-            If Not IsInsideFolder("files\temp\data\", appDir) Then
+            Dim appDir As String = New DirectoryInfo("files/temp/data/" & app.Name).FullName
+            Dim payloadDir As String = New DirectoryInfo("files/temp/").FullName
+            If Not IsInsideFolder("files/temp/data/", appDir) Then
                 Debugger.Log("ERROR >> Project cannot be uploaded")
                 Return False
             End If
@@ -348,7 +348,7 @@ Public Class FTPManager
                     Debugger.Log("ERROR >> Project cannot be uploaded")
                     Return False
                 End If
-                Dim config = payloadParser.loadConfig(dataPath & "\" & app.Config, False)
+                Dim config = payloadParser.loadConfig(dataPath & "/" & app.Config, False)
                 Dim cfgData As Object = config.Serialize
                 System.IO.File.WriteAllText(payloadDir & app.Config, cfgData)
             End If
@@ -357,8 +357,8 @@ Public Class FTPManager
         Next
 
         Dim payload As String = currentPayload.Serialize
-        Dim tempDir = New DirectoryInfo("files\temp\").FullName
-        Dim projDir = New DirectoryInfo("files\").FullName
+        Dim tempDir = New DirectoryInfo("files/temp/").FullName
+        Dim projDir = New DirectoryInfo("files/").FullName
         If uploadtype = UploadType.Application Or uploadtype = UploadType.Project Then
             System.IO.File.WriteAllText(tempDir & "data.json", payload)
         End If
@@ -387,8 +387,8 @@ Public Class FTPManager
     Public Function PackAndUpload(uploadtype As UploadType, clientID As String, dataPath As String, file As String, version As String, Optional serverFileName As String = "", Optional AppName As String = "", Optional uid As String = "")
 
 
-        Dim tempDir = New DirectoryInfo("files\temp\").FullName
-        Dim projDir = New DirectoryInfo("files\").FullName
+        Dim tempDir = New DirectoryInfo("files/temp/").FullName
+        Dim projDir = New DirectoryInfo("files/").FullName
 
 
         Dim currentPayload As RclPayload = TryCast(PackData(uploadtype, clientID, dataPath, file, version, serverFileName, AppName), RclPayload)
