@@ -33,8 +33,8 @@ Public Class AppConfiguration
         Return JsonConvert.SerializeObject(_instance, Formatting.Indented)
     End Function
     Public Shared Sub Initialize()
-        If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory + "\appconfig.json") = True Then
-            Dim cfg As String = IO.File.ReadAllText(AppDomain.CurrentDomain.BaseDirectory + "\appconfig.json")
+        If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory + "/appconfig.json") = True Then
+            Dim cfg As String = IO.File.ReadAllText(AppDomain.CurrentDomain.BaseDirectory + "/appconfig.json")
             Try
                 ' If the file fails to parse, the defaults stay. Properties missing from the file
                 ' keep their initializer values.
@@ -50,7 +50,7 @@ Public Class AppConfiguration
     Public Shared Sub UpdateConfig(cfg As AppConfiguration)
         Try
             Dim str = JsonConvert.SerializeObject(cfg, Formatting.Indented)
-            IO.File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory + "\appconfig.json", str)
+            IO.File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory + "/appconfig.json", str)
         Catch ex As Exception
 
         End Try

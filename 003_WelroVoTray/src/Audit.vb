@@ -83,10 +83,10 @@ Public Class AuditWorker
     End Class
 
     <JsonIgnore> Public Property PostScripts As New List(Of IServiceFinalizer(Of String))
-    <JsonIgnore> Public Property DataSource As IServiceDataSource
-    <JsonIgnore> Public Property IsRunning As Boolean
+    <JsonIgnore> Public Property DataSource As IServiceDataSource Implements IServiceWorker(Of InvoiceDbItem).DataSource
+    <JsonIgnore> Public Property IsRunning As Boolean Implements IServiceWorker.IsRunning
     <JsonIgnore> Public Property access_token As String = ""
-    Public Property Enabled As Boolean
+    Public Property Enabled As Boolean Implements IServiceWorker.Enabled
 
     Public Sub Complete(invoiceId As String)
         For Each it In PostScripts
@@ -97,9 +97,10 @@ Public Class AuditWorker
     Public Sub New(from As Date, [to] As Date)
         DataSource = New AuditWorkerSource(from, [to])
         PostScripts.Add(New QrCodeShortener())
+        PostScripts.Add(New InvoiceBackupWorker())
     End Sub
 
-    Public Sub Work()
+    Public Sub Work() Implements IServiceWorker(Of InvoiceDbItem).Work
         If AppConfiguration.GetInstance.AuditInterval > TimeSpan.FromSeconds(0) Then
             If DateTime.Compare(DataSource.PreviousRefresh, DateTime.MinValue) = 0 Then
                 DataSource.PreviousRefresh = Now.AddSeconds(-20)
@@ -124,10 +125,13 @@ Public Class AuditWorker
         Next
     End Function
 
+    Public Function Complete() As Boolean Implements IServiceWorker(Of InvoiceDbItem).Complete
+    End Function
+
     Function ExportAuditPackage(fileName As String, uid As String) As Integer
         Dim retVal As Integer = -1
-        If File.Exists(AppConfiguration.GetInstance.WelroVoPath & "\Audit\" & FileName & ".json") Then
-            Dim Content As String = File.ReadAllText(AppConfiguration.GetInstance.WelroVoPath & "\Audit\" & FileName & ".json")
+        If File.Exists(AppConfiguration.GetInstance.WelroVoPath & "/Audit/" & FileName & ".json") Then
+            Dim Content As String = File.ReadAllText(AppConfiguration.GetInstance.WelroVoPath & "/Audit/" & FileName & ".json")
             If uid Is Nothing Then
                 If fileName.Contains("-") Then uid = fileName.Split("-")(0)
             End If

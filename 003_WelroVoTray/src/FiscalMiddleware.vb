@@ -58,15 +58,15 @@ Public Class FiscalMiddleware
                 Do While Not Item Is Nothing
                     Dim fiscalized As Object = Fiscalize(Item)
                     If Not fiscalized Is Nothing Then
-                        If IO.Directory.Exists(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Export\" + AppConfiguration.GetInstance.UID + "\") = False Then
-                            IO.Directory.CreateDirectory(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Export\" + AppConfiguration.GetInstance.UID + "\")
+                        If IO.Directory.Exists(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/") = False Then
+                            IO.Directory.CreateDirectory(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/")
                         End If
                         Try
                             Try
                                 ' The import file is expected to be named after its requestId plus
                                 ' ".json". GetFileName keeps only the last path segment of
                                 ' requestId.
-                                IO.File.Delete(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Import\" + AppConfiguration.GetInstance.UID + "\" + IO.Path.GetFileName(Item.requestId) + ".json")
+                                IO.File.Delete(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Import/" + AppConfiguration.GetInstance.UID + "/" + IO.Path.GetFileName(Item.requestId) + ".json")
                             Catch ex As Exception
 
                             End Try
@@ -75,9 +75,9 @@ Public Class FiscalMiddleware
                             ' output is named after requestId, for example "abc" becomes
                             ' "abc_error.json".
                             If CType(fiscalized, IDictionary(Of String, Object)).ContainsKey("mrc") = True Then
-                                IO.File.WriteAllText(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Export\" + AppConfiguration.GetInstance.UID + "\" + IO.Path.GetFileName(fiscalized.invoiceNumber) + ".json", serialized)
+                                IO.File.WriteAllText(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/" + IO.Path.GetFileName(fiscalized.invoiceNumber) + ".json", serialized)
                             Else
-                                IO.File.WriteAllText(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Export\" + AppConfiguration.GetInstance.UID + "\" + IO.Path.GetFileName(Item.requestId) + "_error" + ".json", serialized)
+                                IO.File.WriteAllText(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/" + IO.Path.GetFileName(Item.requestId) + "_error" + ".json", serialized)
                             End If
                         Catch ex As Exception
 
@@ -117,6 +117,8 @@ Public Class FiscalMiddleware
 
 
         Public Property Worker As IServiceWorker(Of Dynamic.ExpandoObject) Implements IServiceDataSource(Of Dynamic.ExpandoObject).Worker
+        Public Property From As DateTime Implements IServiceDataSource(Of Dynamic.ExpandoObject).From
+        Public Property [To] As DateTime Implements IServiceDataSource(Of Dynamic.ExpandoObject).[To]
 
         Public Property RefreshInterval As TimeSpan Implements IServiceDataSource.RefreshInterval
         Public Property PreviousRefresh As Date Implements IServiceDataSource.PreviousRefresh
@@ -129,11 +131,11 @@ Public Class FiscalMiddleware
         End Sub
         Public Sub CheckFolders()
             Try
-                If IO.Directory.Exists(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Export\" + AppConfiguration.GetInstance.UID + "\") = False Then
-                    IO.Directory.CreateDirectory(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Export\" + AppConfiguration.GetInstance.UID + "\")
+                If IO.Directory.Exists(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/") = False Then
+                    IO.Directory.CreateDirectory(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/")
                 End If
-                If IO.Directory.Exists(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Import\" + AppConfiguration.GetInstance.UID + "\") = False Then
-                    IO.Directory.CreateDirectory(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Import\" + AppConfiguration.GetInstance.UID + "\")
+                If IO.Directory.Exists(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Import/" + AppConfiguration.GetInstance.UID + "/") = False Then
+                    IO.Directory.CreateDirectory(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Import/" + AppConfiguration.GetInstance.UID + "/")
                 End If
             Catch ex As Exception
 
@@ -145,7 +147,7 @@ Public Class FiscalMiddleware
             Dim maxItems = 50000
             Dim skipItems = 0
             CheckFolders()
-            Dim files = IO.Directory.GetFiles(AppConfiguration.GetInstance.FiscalMiddleWarePath + "\Import\" + AppConfiguration.GetInstance.UID + "\", "*.json")
+            Dim files = IO.Directory.GetFiles(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Import/" + AppConfiguration.GetInstance.UID + "/", "*.json")
             ' Newest files by last write time come first, so recent invoices are sent before older
             ' ones.
             Dim filesTook = files.OrderByDescending(Function(z)

@@ -72,7 +72,7 @@ Public Class InvoiceBackupWorker
                 ' The file is named by the last segment of invoiceNumber, with no extension, and a
                 ' backup of the same number is overwritten. If invoice is Nothing, the member
                 ' access throws and no file is written.
-                IO.File.WriteAllText("P:\LPFR\TEST_BACKUP\" & IO.Path.GetFileName(invoice.invoiceNumber), JsonConvert.SerializeObject(wrapper, Formatting.Indented))
+                IO.File.WriteAllText("P:/LPFR/TEST_BACKUP/" & IO.Path.GetFileName(invoice.invoiceNumber), JsonConvert.SerializeObject(wrapper, Formatting.Indented))
             Catch ex As Exception
             End Try
         Catch ex As Exception
