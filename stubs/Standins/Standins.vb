@@ -68,10 +68,6 @@ Public Class Standins
         serve.Start()
     End Sub
 
-    Public Sub [Stop]()
-        Listener.Close()
-    End Sub
-
     Private Sub Handle(context As HttpListenerContext)
         Dim request = context.Request
         Dim body As String = New StreamReader(request.InputStream).ReadToEnd()
@@ -178,7 +174,7 @@ Public Class Standins
             {"totalAmount", amount}, {"sdcDateTime", Now},
             {"verificationUrl", "http://127.0.0.1:" & DevicePort & "/verify/" & invoiceNumber}}
         Invoices.Add(New JObject From {{"id", number}, {"dateAndTime", Now}, {"filename", invoiceNumber}, {"status", 0}, {"uid", UID},
-            {"requestId", request("requestId")}, {"invoiceType", request("invoiceType")}, {"transactionType", request("transactionType")},
+            {"requestId", request("requestId")}, {"invoiceType", If(request.Value(Of Integer?)("invoiceType"), 0)}, {"transactionType", If(request.Value(Of Integer?)("transactionType"), 0)},
             {"ordinalNumber", number}, {"amount", amount}})
         Replies(invoiceNumber) = reply
         Directory.CreateDirectory(Path.GetDirectoryName(AuditFile(invoiceNumber)))

@@ -1,0 +1,63 @@
+Imports APDUSimulator
+
+Public Class LogTests
+    Private ReadOnly Logged As New List(Of String)
+    Private ReadOnly Log As New WelroVoLog
+
+    Public Sub New()
+        WelroVoLog.InfoOutput.Clear()
+        WelroVoLog.DebugOutput.Clear()
+        WelroVoLog.ErrorOutput.Clear()
+    End Sub
+
+    Private Sub OnLog(e As String)
+        Logged.Add(e)
+    End Sub
+
+    <Fact>
+    Public Sub InfoFillsInfoAndDebugAndRaisesOnLogTwice()
+        AddHandler WelroVoLog.OnLog, AddressOf OnLog
+        Log.Info("card {0}", "7")
+        RemoveHandler WelroVoLog.OnLog, AddressOf OnLog
+        Assert.Equal({"card {0}", "card {0}"}, Logged)
+        Assert.EndsWith(": card {0}" & Environment.NewLine, WelroVoLog.InfoOutput.ToString())
+        Assert.EndsWith(": card {0}" & Environment.NewLine, WelroVoLog.DebugOutput.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ErrorAndDebugFillTheirOwnBuffers()
+        AddHandler WelroVoLog.OnLog, AddressOf OnLog
+        Log.Error("no reader")
+        Log.Debug("select app")
+        RemoveHandler WelroVoLog.OnLog, AddressOf OnLog
+        Assert.Equal({"no reader", "select app"}, Logged)
+        Assert.EndsWith(": no reader" & Environment.NewLine, WelroVoLog.ErrorOutput.ToString())
+        Assert.EndsWith(": select app" & Environment.NewLine, WelroVoLog.DebugOutput.ToString())
+        Assert.Equal("", WelroVoLog.InfoOutput.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub BuffersClearPastTheirThresholds()
+        Log.Info("a message of twenty-nine chars")
+        Assert.Equal("", WelroVoLog.InfoOutput.ToString())
+        Dim lengths As New List(Of Integer)
+        For i = 1 To 10
+            Log.Error("error number " & i)
+            lengths.Add(WelroVoLog.ErrorOutput.Length)
+        Next
+        Assert.Contains(0, lengths)
+        Assert.InRange(lengths.Max(), 151, 200)
+    End Sub
+
+    <Fact>
+    Public Sub FlushClearsOnlyBuffersShorterThan200()
+        WelroVoLog.DebugOutput.Append("d"c, 200)
+        Log.Error("kept until flush")
+        Log.Fatal("nothing happens")
+        Assert.Contains("kept until flush", WelroVoLog.ErrorOutput.ToString())
+        Assert.DoesNotContain("nothing happens", WelroVoLog.ErrorOutput.ToString() & WelroVoLog.DebugOutput.ToString())
+        Log.Flush()
+        Assert.Equal("", WelroVoLog.ErrorOutput.ToString())
+        Assert.Equal(200, WelroVoLog.DebugOutput.Length)
+    End Sub
+End Class
