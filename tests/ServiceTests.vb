@@ -53,6 +53,16 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub AHostReplyWithoutWebServicePathIsIgnored()
+        Dim servicePath = Servers.Standins.Settings("WebServicePath")
+        Servers.Standins.Settings.Remove("WebServicePath")
+        NetworkWorker.GetInstance.GetConfiguration()
+        Servers.Standins.Settings("WebServicePath") = servicePath
+        Assert.Equal(TimeSpan.FromSeconds(1), AppConfiguration.GetInstance.AuditInterval)
+        Assert.Equal("00:00:01", CStr(JObject.Parse(File.ReadAllText(ConfigFile))("AuditInterval")))
+    End Sub
+
+    <Fact>
     Public Sub ImportedRequestsAreSignedAndExported()
         Dim import = Path.Combine(Middleware, "Import", "TEST0001")
         Directory.CreateDirectory(import)
@@ -142,5 +152,16 @@ Public Class ServiceTests
         worker.Work()
         Dim results = JArray.Parse(File.ReadAllText(Path.Combine(Audit, "TEST0001.results")))
         Assert.Equal({"local-1", "local-2"}, results.Skip(ran).Select(Function(z) CStr(z("commandId"))))
+    End Sub
+
+    <Fact>
+    Public Sub ResultsAreWrittenOnlyWhereTheAuditFolderExists()
+        AppConfiguration.GetInstance.LocalAuditPath = Path.Combine(Servers.Folder, "no-usb")
+        CommandsToExecute.Add(New Command With {.commandId = "usb-1"})
+        Dim notified = Servers.Standins.Notifications.Count
+        NetworkWorker.GetInstance.ExecuteNextCommand()
+        NetworkWorker.GetInstance.ExecuteNextCommand()
+        Assert.Equal({"Command results saved..."}, Servers.Standins.Notifications.Skip(notified))
+        Assert.False(Directory.Exists(AppConfiguration.GetInstance.LocalAuditPath))
     End Sub
 End Class
