@@ -22,7 +22,7 @@ Public Class Servers
         settings("UserSettings")("LocalAuditPath") = Path.Combine(Folder, "audit")
         Standins = New Standins.Standins(settings.ToString())
         Standins.Start()
-        Ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 12121 -u uploader -P <ftp-password> -w -d " & Path.Combine(Folder, "ftp")) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 12121 -u uploader -P <ftp-password> -w -d " & Path.Combine(Folder, "ftp")) With {.UseShellExecute = False})
         Threading.Thread.Sleep(1500)
     End Sub
 

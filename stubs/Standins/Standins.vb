@@ -73,16 +73,14 @@ Public Class Standins
         Dim body As String = New StreamReader(request.InputStream).ReadToEnd()
         Dim route As String = request.Url.AbsolutePath.TrimEnd("/"c)
         Dim reply As Object
-        SyncLock Me
-            Select Case request.Url.Port
-                Case HostPort
-                    reply = Host(route, request, body)
-                Case DevicePort
-                    reply = Device(route, request, body)
-                Case Else
-                    reply = Cloud(route, request, body)
-            End Select
-        End SyncLock
+        Select Case request.Url.Port
+            Case HostPort
+                reply = Host(route, request, body)
+            Case DevicePort
+                reply = Device(route, request, body)
+            Case Else
+                reply = Cloud(route, request, body)
+        End Select
         Dim text As String = If(TypeOf reply Is String, reply, JsonConvert.SerializeObject(reply))
         If reply Is Nothing OrElse (TypeOf reply Is JObject AndAlso reply("Message") IsNot Nothing) Then
             context.Response.StatusCode = If(reply Is Nothing, 404, 400)
