@@ -46,7 +46,9 @@ Public Class FtpTests
 
     <Fact>
     Public Sub PackDataZipsTheProjectWithItsAppsRepointed()
-        Dim payload As RclPayload = Manager.PackData(FTPManager.UploadType.Project, "1", ProjectFolder, "project.zip", "")
+        File.WriteAllText(Path.Combine(ProjectFolder, "filters.json"), "[""*.log""]")
+        File.WriteAllText(Path.Combine(ProjectFolder, "src", "Sync", "debug.log"), "left out")
+        Dim payload As RclPayload = Manager.PackData(FTPManager.UploadType.Project, "1", ProjectFolder & "/data.json", "project.zip", "")
         Assert.Equal({"Sync.json", "Till.json", "Web.json", "data.json", "data/Sync/Sync.bin", "data/Till/Till.bin", "data/Web/Web.bin"}, Entries("project.zip"))
         Dim packed = JObject.Parse(File.ReadAllText("files/temp/data.json"))
         Assert.Equal("data\Sync", CStr(packed("Services")(0)("Applications")(0)("Source")))

@@ -221,8 +221,8 @@ Public Class FTPManager
         If Not Directory.Exists("files/temp") Then Directory.CreateDirectory("files/temp")
         If Not Directory.Exists("files/temp/data") Then Directory.CreateDirectory("files/temp/data")
         Dim fileServices As FileSystem.FileServices = Nothing
-        If System.IO.File.Exists(dataPath & _filters) Then
-            fileServices = New FileSystem.FileServices(dataPath, dataPath & _filters, False, False)
+        If System.IO.File.Exists(dataPath & "/" & _filters) Then
+            fileServices = New FileSystem.FileServices(dataPath, dataPath & "/" & _filters, False, False)
         Else
             If currentPayload.Services.Count > 0 Then
                 fileServices = New FileSystem.FileServices(dataPath, _filters, False, False)
