@@ -19,9 +19,9 @@ Public Class LogTests
         AddHandler WelroVoLog.OnLog, AddressOf OnLog
         Log.Info("card {0}", "7")
         RemoveHandler WelroVoLog.OnLog, AddressOf OnLog
-        Assert.Equal({"card {0}", "card {0}"}, Logged)
-        Assert.EndsWith(": card {0}" & Environment.NewLine, WelroVoLog.InfoOutput.ToString())
-        Assert.EndsWith(": card {0}" & Environment.NewLine, WelroVoLog.DebugOutput.ToString())
+        Assert.Equal({"card 7", "card 7"}, Logged)
+        Assert.EndsWith(": card 7" & Environment.NewLine, WelroVoLog.InfoOutput.ToString())
+        Assert.EndsWith(": card 7" & Environment.NewLine, WelroVoLog.DebugOutput.ToString())
     End Sub
 
     <Fact>
@@ -38,15 +38,16 @@ Public Class LogTests
 
     <Fact>
     Public Sub BuffersClearPastTheirThresholds()
-        Log.Info("a message of twenty-nine chars")
-        Assert.Equal("", WelroVoLog.InfoOutput.ToString())
-        Dim lengths As New List(Of Integer)
+        Dim lengths As New List(Of Integer), infoLengths As New List(Of Integer)
         For i = 1 To 10
-            Log.Error("error number " & i)
+            Log.Error("entry number " & i)
             lengths.Add(WelroVoLog.ErrorOutput.Length)
+            Log.Info("entry number " & i)
+            infoLengths.Add(WelroVoLog.InfoOutput.Length)
         Next
         Assert.Contains(0, lengths)
         Assert.InRange(lengths.Max(), 151, 200)
+        Assert.Equal(lengths, infoLengths)
     End Sub
 
     <Fact>

@@ -14,12 +14,13 @@ Public Class WelroVoLog
         Else
             System.Diagnostics.Debug.WriteLine(Message, params)
         End If
-        ' Buffers and OnLog get the raw template; params only reach the debug output.
+        ' Buffers and OnLog get the message with its params filled in.
+        If params.Length > 0 Then Message = String.Format(Message, params)
         Dim txt As String = [Now].ToString() & ": " & Message
         Try
             ' Debug also raises OnLog and fills DebugOutput, so listeners see each Info message
             ' twice.
-            Debug(Message, params)
+            Debug(Message)
             RaiseEvent OnLog(Message)
         Catch ex As Exception
 
@@ -28,9 +29,7 @@ Public Class WelroVoLog
         ' Debug it can.
         Try
             InfoOutput.AppendLine(txt)
-            ' E.g. a 20-char timestamp, ": " and a 29-char message give 51, so the buffer empties
-            ' at once.
-            If InfoOutput.Length > 50 Then
+            If InfoOutput.Length > 200 Then
                 InfoOutput.Clear()
             End If
         Catch ex As Exception
@@ -44,6 +43,7 @@ Public Class WelroVoLog
         Else
             System.Diagnostics.Debug.WriteLine(Message, params)
         End If
+        If params.Length > 0 Then Message = String.Format(Message, params)
         Dim txt As String = [Now].ToString() & ": " & Message
         Try
             RaiseEvent OnLog(Message)
@@ -62,6 +62,7 @@ Public Class WelroVoLog
         Else
             System.Diagnostics.Debug.WriteLine(Message)
         End If
+        If params.Length > 0 Then Message = String.Format(Message, params)
         Dim txt As String = [Now].ToString() & ": " & Message
         Try
             RaiseEvent OnLog(Message)
