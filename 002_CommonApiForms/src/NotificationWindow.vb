@@ -85,7 +85,8 @@ Public Class NotificationWindow
         Dim y As New ToolStripMenuItem()
         Dim z As New ContextMenu()
 
-        For Each s In x
+        ' Adding an item takes it out of its old owner's collection, so x is copied first.
+        For Each s In x.Cast(Of ToolStripItem)().ToArray()
             ContextMenuStrip1.Items.Add(s)
         Next
     End Sub
