@@ -14,7 +14,7 @@ Public Class FtpTests
     ''' </summary>
     Public Sub New(servers As Servers)
         Me.Servers = servers
-        GlobalConfiguration.AppState.ftpServerUrl = "ftp://127.0.0.1:12121"
+        GlobalConfiguration.AppState = New GlobalConfiguration.ApplicationState With {.ftpServerUrl = "ftp://127.0.0.1:12121"}
         UpdaterGlobals.URL_FTP = "ftp://127.0.0.1:12121"
         UpdaterGlobals.URL_WEB = "http://127.0.0.1:19830"
         CloudManager.Token = "session-1"
@@ -102,15 +102,19 @@ Public Class FtpTests
         Assert.False(Manager.DoesFolderExists(folder))
         Assert.True(Manager.CreateFolder(folder))
         Assert.True(Manager.DoesFolderExists(folder))
+        GlobalConfiguration.AppState.ftpPassword = "not-the-password"
+        Assert.False(Manager.DoesFolderExists(folder))
+        GlobalConfiguration.AppState.ftpPassword = New GlobalConfiguration.ApplicationState().ftpPassword
         Dim local = Path.Combine(Servers.Folder, "notes.txt")
         File.WriteAllText(local, "release notes")
         Dim target As String = Manager.UploadFile(local, "notes.txt", "3.0", "Placeholder", "Docs", "", "uid-2")
         Assert.Equal("ftp://127.0.0.1:12121/Placeholder/Docs/My4w/uid-2/notes.txt", target)
         Assert.Equal("release notes", File.ReadAllText(Path.Combine(Servers.Folder, "ftp/Placeholder/Docs/My4w/uid-2/notes.txt")))
+        Assert.Equal("ftp://127.0.0.1:12121/Placeholder/Docs/My4w/uid-3/data.zip", Manager.UploadFile(local, "", "3.0", "Placeholder", "Docs", "notes", "uid-3"))
     End Sub
 
     <Fact>
-    Public Sub AddFileToServerPostsTheFileWithTheSessionCookie()
+    Public Sub AddFileToServerPostsTheFileWithTheSessionCookieOrLogsWhyItCannot()
         Dim registered = Servers.Standins.Files.Count
         Manager.AddFileToServer("1", "ftp://127.0.0.1:12121/Placeholder/Shop/v/a.zip", "Shop", "1.0")
         For i = 1 To 50
@@ -119,5 +123,15 @@ Public Class FtpTests
         Next
         Dim received = Servers.Standins.Files.Last()
         Assert.Equal({"/Placeholder/Shop/v/a.zip", "1.0", "Shop", Nothing, "session-1"}, {"Data", "Version", "ProjectName", "uid", "SessionCode"}.Select(Function(z) CStr(received(z))))
+        Dim output = Logged(Sub()
+                                For Each url In {"http://127.0.0.1:19830/none", "http://127.0.0.1:19831"}
+                                    UpdaterGlobals.URL_WEB = url
+                                    Manager.AddFileToServer("1", "ftp://127.0.0.1:12121/Placeholder/Shop/v/a.zip", "Shop", "1.0")
+                                    Threading.Thread.Sleep(1000)
+                                Next
+                            End Sub)
+        Assert.Contains("Error while saving file to cloud >> Shop v1.0" & Environment.NewLine & "-404 Not Found", output)
+        Assert.Equal(2, Split(output, "Error while saving file to cloud").Length - 1)
+        Assert.DoesNotContain("Successfully", output)
     End Sub
 End Class

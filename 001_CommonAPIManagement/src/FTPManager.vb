@@ -24,7 +24,7 @@ Public Class FTPManager
 
 
         request.Method = WebRequestMethods.Ftp.ListDirectory
-        request.Credentials = New NetworkCredential("uploader", "<ftp-password>")
+        request.Credentials = New NetworkCredential(GlobalConfiguration.AppState.ftpUserName, GlobalConfiguration.AppState.ftpPassword)
         Dim Filetext As String = "AA"
 
         Dim fileContents = Text.Encoding.UTF8.GetBytes(Filetext)
@@ -66,7 +66,7 @@ Public Class FTPManager
         Dim request As FtpWebRequest = DirectCast(WebRequest.Create(uploadFolder), FtpWebRequest)
 
         request.Method = WebRequestMethods.Ftp.ListDirectoryDetails
-        request.Credentials = New NetworkCredential("uploader", "<ftp-password>")
+        request.Credentials = New NetworkCredential(GlobalConfiguration.AppState.ftpUserName, GlobalConfiguration.AppState.ftpPassword)
 
         request.EnableSsl = False
         Try
@@ -93,7 +93,7 @@ Public Class FTPManager
     Public Function CreateFolder(path As String)
         Dim request As FtpWebRequest = DirectCast(WebRequest.Create(path), FtpWebRequest)
         request.Method = WebRequestMethods.Ftp.MakeDirectory
-        request.Credentials = New NetworkCredential("uploader", "<ftp-password>")
+        request.Credentials = New NetworkCredential(GlobalConfiguration.AppState.ftpUserName, GlobalConfiguration.AppState.ftpPassword)
 
         request.EnableSsl = False
         Try
@@ -113,7 +113,7 @@ Public Class FTPManager
 
 
         Dim serverFilename As String = "data.zip"
-        If Not String.IsNullOrEmpty(name) Or targetName <> "data.zip" And targetName <> "" Then
+        If (Not String.IsNullOrEmpty(name) Or targetName <> "data.zip") And targetName <> "" Then
             serverFilename = targetName
         End If
 
@@ -150,7 +150,7 @@ Public Class FTPManager
 
 
         request.Method = WebRequestMethods.Ftp.UploadFile
-        request.Credentials = New NetworkCredential("uploader", "<ftp-password>")
+        request.Credentials = New NetworkCredential(GlobalConfiguration.AppState.ftpUserName, GlobalConfiguration.AppState.ftpPassword)
         Dim fileContents As Byte()
         Using reader = New StreamReader(filename)
             fileContents = System.Text.Encoding.Default.GetBytes(reader.ReadToEnd())
@@ -181,7 +181,7 @@ Public Class FTPManager
             RaiseEvent ProgressChanged(Me)
             RaiseEvent uploadComplete(targetFilename)
         Catch e As Exception
-
+            Throw
         End Try
 
         Using response As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
@@ -477,8 +477,11 @@ Public Class FTPManager
              .ContinueWith(Sub(e As Task(Of HttpResponseMessage))
                                If e.IsCanceled Then
                                    Dim cancel As Boolean = True
-                               ElseIf e.IsFaulted Then
+                                   Debugger.Log("Error while saving file to cloud >> " & project & " v" & version)
+                               ElseIf e.IsFaulted OrElse Not e.Result.IsSuccessStatusCode Then
                                    Dim ex As Boolean = True
+                                   Debugger.Log("Error while saving file to cloud >> " & project & " v" & version)
+                                   Debugger.Log("-" & If(e.IsFaulted, e.Exception.GetBaseException().Message, CInt(e.Result.StatusCode) & " " & e.Result.ReasonPhrase))
                                ElseIf e.IsCompleted Then
                                    Debugger.Log("Successfully saved file to cloud >> " & project & " v" & version)
                                    Debugger.Log("- Client: " & clientCode)
@@ -491,7 +494,7 @@ Public Class FTPManager
 
                                    End If
                                End If
-
+                               client.Dispose()
                            End Sub)
 
     End Sub

@@ -7,5 +7,7 @@ Public Class GlobalConfiguration
 
     Public Class ApplicationState
         Public Property ftpServerUrl As String = ""
+        Public Property ftpUserName As String = "uploader"
+        Public Property ftpPassword As String = "<ftp-password>"
     End Class
 End Class
