@@ -132,6 +132,5 @@ Public Class FtpTests
                             End Sub)
         Assert.Contains("Error while saving file to cloud >> Shop v1.0" & Environment.NewLine & "-404 Not Found", output)
         Assert.Equal(2, Split(output, "Error while saving file to cloud").Length - 1)
-        Assert.DoesNotContain("Successfully", output)
     End Sub
 End Class

@@ -35,6 +35,16 @@ Public Class ServiceTests
         End Using
     End Function
 
+    ''' <summary>
+    ''' Runs a new audit worker over the last minute's invoices until every one has been taken.
+    ''' </summary>
+    Private Sub AuditAll()
+        Dim worker As New AuditWorker(Now.AddMinutes(-1), Now)
+        For i = 1 To Servers.Standins.Invoices.Count + 1
+            worker.Work()
+        Next
+    End Sub
+
     Private Function Status(invoiceNumber As String) As Integer
         Return CInt(Servers.Standins.Invoices.First(Function(z) CStr(z("filename")) = invoiceNumber)("status"))
     End Function
@@ -53,13 +63,16 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub AHostReplyWithoutWebServicePathIsIgnored()
+    Public Sub AHostReplyWithoutWebServicePathOrABlankSettingsFileChangesNothing()
         Dim servicePath = Servers.Standins.Settings("WebServicePath")
         Servers.Standins.Settings.Remove("WebServicePath")
         NetworkWorker.GetInstance.GetConfiguration()
         Servers.Standins.Settings("WebServicePath") = servicePath
         Assert.Equal(TimeSpan.FromSeconds(1), AppConfiguration.GetInstance.AuditInterval)
         Assert.Equal("00:00:01", CStr(JObject.Parse(File.ReadAllText(ConfigFile))("AuditInterval")))
+        File.WriteAllText(ConfigFile, " ")
+        AppConfiguration.Initialize()
+        Assert.Equal(TimeSpan.FromSeconds(1), AppConfiguration.GetInstance.AuditInterval)
     End Sub
 
     <Fact>
@@ -68,18 +81,19 @@ Public Class ServiceTests
         Directory.CreateDirectory(import)
         File.WriteAllText(Path.Combine(import, "req-1.json"), "{""requestId"": ""req-1"", ""invoiceNumber"": ""1042"", ""items"": [{""quantity"": 2, ""unitPrice"": 1.5}]}")
         File.WriteAllText(Path.Combine(import, "req-2.json"), "{""requestId"": ""req-2"", ""invoiceNumber"": null, ""items"": []}")
+        File.WriteAllText(Path.Combine(import, "being-written.json"), "{""requestId"": ""req-")
         Call New FiscalMiddleware(TimeSpan.FromSeconds(2)).Work()
         Dim signed = CStr(Servers.Standins.Invoices.Last()("filename"))
         Dim export = Path.Combine(Middleware, "Export", "TEST0001")
         Assert.Equal({signed & ".json", "req-2_error.json"}, Directory.GetFiles(export).Select(Function(z) Path.GetFileName(z)).OrderBy(Function(z) z, StringComparer.Ordinal))
-        Assert.Empty(Directory.GetFiles(import))
+        Assert.Equal({Path.Combine(import, "being-written.json")}, Directory.GetFiles(import))
         Assert.Equal("01-0001-TEST0001", CStr(JObject.Parse(File.ReadAllText(Path.Combine(export, signed & ".json")))("mrc")))
         Dim auditFile = JObject.Parse(File.ReadAllText(Path.Combine(Servers.Folder, "welrovo", "Audit", signed & ".json")))
         Assert.Equal("WelroVo-1042", CStr(auditFile("request")("invoiceNumber")))
     End Sub
 
     <Fact>
-    Public Sub ARequestStaysInPlaceWhileTheDeviceCannotBeReached()
+    Public Sub ARequestStaysInPlaceWhileTheDeviceCannotBeReachedAndAFailedExportIsReported()
         AppConfiguration.GetInstance.WelroVoPort = "17789"
         Dim import = Path.Combine(Middleware, "Import", "TEST0001", "req-3.json")
         Directory.CreateDirectory(Path.GetDirectoryName(import))
@@ -87,6 +101,13 @@ Public Class ServiceTests
         Call New FiscalMiddleware(TimeSpan.FromSeconds(2)).Work()
         Assert.True(File.Exists(import))
         Assert.Empty(Directory.GetFiles(Path.Combine(Middleware, "Export", "TEST0001")))
+        AppConfiguration.GetInstance.WelroVoPort = "17788"
+        Dim number = "TEST0001-TEST0001-" & (Servers.Standins.Invoices.Count + 1)
+        Directory.CreateDirectory(Path.Combine(Middleware, "Export", "TEST0001", number & ".json"))
+        Dim notified = Servers.Standins.Notifications.Count
+        Call New FiscalMiddleware(TimeSpan.FromSeconds(2)).Work()
+        Assert.Contains("Error while exporting imported invoice req-3.", Servers.Standins.Notifications.Skip(notified))
+        Assert.Contains(Servers.Standins.Logs, Function(z) z.StartsWith("log: ERROR! ") AndAlso z.Contains("""invoiceNumber"": """ & number & """"))
     End Sub
 
     <Fact>
@@ -116,13 +137,26 @@ Public Class ServiceTests
         AppConfiguration.GetInstance.IsLocalAudit = True
         Directory.CreateDirectory(Audit)
         Dim number = Sign("local-audit-1")
-        Dim worker As New AuditWorker(Now.AddMinutes(-1), Now)
-        For i = 1 To Servers.Standins.Invoices.Count + 1
-            worker.Work()
-        Next
+        AuditAll()
         Assert.Equal(1, Status(number))
         Assert.True(File.Exists(Path.Combine(Audit, "TEST0001", number & ".json")))
         Assert.Contains("""local"": true", Text.Encoding.UTF8.GetString(File.ReadAllBytes(Path.Combine(Audit, "TEST0001", "TEST0001.arp"))))
+    End Sub
+
+    <Fact>
+    Public Sub LocalAuditFilesAPackageUnderItsOwnUidAndAccountsOneAlreadyThere()
+        Dim usb = Path.Combine(Servers.Folder, "usb-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(usb)
+        AppConfiguration.GetInstance.LocalAuditPath = usb
+        AppConfiguration.GetInstance.IsLocalAudit = True
+        AppConfiguration.GetInstance.UID = "TEST0002"
+        For Each alreadyThere In {False, True}
+            Dim number = Sign("own-uid")
+            If alreadyThere Then File.WriteAllText(Path.Combine(usb, "TEST0001", number & ".json"), "{}")
+            AuditAll()
+            Assert.Equal(1, Status(number))
+            Assert.True(File.Exists(Path.Combine(usb, "TEST0001", number & ".json")))
+        Next
     End Sub
 
     <Fact>
@@ -162,6 +196,11 @@ Public Class ServiceTests
         NetworkWorker.GetInstance.ExecuteNextCommand()
         NetworkWorker.GetInstance.ExecuteNextCommand()
         Assert.Equal({"Command results saved..."}, Servers.Standins.Notifications.Skip(notified))
+        AppConfiguration.GetInstance.IsLocalAudit = True
+        CommandsToExecute.Add(New Command With {.commandId = "usb-2"})
+        NetworkWorker.GetInstance.ExecuteNextCommand()
+        NetworkWorker.GetInstance.ExecuteNextCommand()
+        Assert.Equal({"Command results saved...", "Error while saving results to USB..."}, Servers.Standins.Notifications.Skip(notified))
         Assert.False(Directory.Exists(AppConfiguration.GetInstance.LocalAuditPath))
     End Sub
 End Class

@@ -36,9 +36,9 @@ Public Class AppConfiguration
         If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory + "/appconfig.json") = True Then
             Dim cfg As String = IO.File.ReadAllText(AppDomain.CurrentDomain.BaseDirectory + "/appconfig.json")
             Try
-                ' If the file fails to parse, the defaults stay. Properties missing from the file
-                ' keep their initializer values.
-                _instance = Newtonsoft.Json.JsonConvert.DeserializeObject(Of AppConfiguration)(cfg)
+                ' If the file fails to parse or is blank, the current settings stay. Properties
+                ' missing from the file keep their initializer values.
+                _instance = If(Newtonsoft.Json.JsonConvert.DeserializeObject(Of AppConfiguration)(cfg), _instance)
             Catch ex As Exception
 
             End Try
@@ -52,7 +52,7 @@ Public Class AppConfiguration
             Dim str = JsonConvert.SerializeObject(cfg, Formatting.Indented)
             IO.File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory + "/appconfig.json", str)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 End Class

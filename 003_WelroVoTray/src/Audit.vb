@@ -133,14 +133,15 @@ Public Class AuditWorker
         If File.Exists(AppConfiguration.GetInstance.WelroVoPath & "/Audit/" & FileName & ".json") Then
             Dim Content As String = File.ReadAllText(AppConfiguration.GetInstance.WelroVoPath & "/Audit/" & FileName & ".json")
             If uid Is Nothing Then
+                uid = AppConfiguration.GetInstance.UID
                 If fileName.Contains("-") Then uid = fileName.Split("-")(0)
             End If
             Dim localPath As String = AppConfiguration.GetInstance.LocalAuditPath
             Dim uidPath As String = Path.GetDirectoryName(localPath)
             Dim uidFilePath As String = Path.Combine(localPath, uid, fileName & ".json")
             If Directory.Exists(localPath) And AppConfiguration.GetInstance.IsLocalAudit Then
-                If Not Directory.Exists(Path.Combine(localPath, AppConfiguration.GetInstance.UID)) Then
-                    Directory.CreateDirectory(Path.Combine(localPath, AppConfiguration.GetInstance.UID))
+                If Not Directory.Exists(Path.Combine(localPath, uid)) Then
+                    Directory.CreateDirectory(Path.Combine(localPath, uid))
                 End If
                 Dim fn As String = uidFilePath
                 If Not File.Exists(fn) Then
@@ -237,13 +238,14 @@ Public Class AuditWorker
             If invoiceItem IsNot Nothing Then
                 If localOnly Then
                     IsRunning = True
-                    If ExportAuditPackage(invoiceItem.filename, invoiceItem.uid) = 1 Then
+                    If ExportAuditPackage(invoiceItem.filename, invoiceItem.uid) >= 0 Then
                         Dim reply As String = client.PostAsync("/api/v3/db/update?fileName=" & invoiceItem.filename & "&status=" & InvoiceStatus.Accounted, Nothing).Result.Content.ReadAsStringAsync().Result
 
                         If reply IsNot Nothing Then
                             Try
                                 Dim retVal As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(reply)
                                 If retVal.status <> "ok" Then
+                                    NetworkWorker.GetInstance.Notify("Audit " & invoiceItem.filename & " exported, but with status: " & retVal.status)
                                 End If
 
                             Catch ex As Exception

@@ -32,6 +32,7 @@ Public Class FiscalMiddleware
                 Else
                     NetworkWorker.GetInstance.Notify("Error while fiscalizing imported invoice.")
                 End If
+                Client.Dispose()
                 ' Error replies are returned too, so Work writes them as "_error" files instead of
                 ' retrying them.
                 Return RequestParsed
@@ -61,6 +62,7 @@ Public Class FiscalMiddleware
                         If IO.Directory.Exists(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/") = False Then
                             IO.Directory.CreateDirectory(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/")
                         End If
+                        Dim serialized = Newtonsoft.Json.JsonConvert.SerializeObject(fiscalized, Formatting.Indented)
                         Try
                             Try
                                 ' The import file is expected to be named after its requestId plus
@@ -70,7 +72,6 @@ Public Class FiscalMiddleware
                             Catch ex As Exception
 
                             End Try
-                            Dim serialized = Newtonsoft.Json.JsonConvert.SerializeObject(fiscalized, Formatting.Indented)
                             ' Success output is named after the service's invoiceNumber. Error
                             ' output is named after requestId, for example "abc" becomes
                             ' "abc_error.json".
@@ -80,7 +81,9 @@ Public Class FiscalMiddleware
                                 IO.File.WriteAllText(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/" + IO.Path.GetFileName(Item.requestId) + "_error" + ".json", serialized)
                             End If
                         Catch ex As Exception
-
+                            ' The import file is gone, so the signed result goes to the host's log.
+                            NetworkWorker.GetInstance.Notify("Error while exporting imported invoice " & Item.requestId & ".")
+                            NetworkWorker.GetInstance.Log("ERROR! " & ex.Message & vbNewLine & serialized)
                         End Try
                     End If
 
@@ -155,15 +158,20 @@ Public Class FiscalMiddleware
                                                     End Function).ToArray()
             Dim filesToTake = filesTook.Skip(skipItems).Take(maxItems).ToArray()
             For Each f In filesToTake
-                Dim fileInfo As New FileInfo(f)
-                Dim invoice As Object = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(IO.File.ReadAllText(f))
-                ' Only a non-null invoiceNumber gets the prefix, for example 1042 becomes
-                ' "WelroVo-1042". Each reload rereads the file, so the prefix is added once per
-                ' load.
-                If Not invoice.invoiceNumber Is Nothing Then
-                    invoice.invoiceNumber = "WelroVo-" & invoice.invoiceNumber
-                End If
-                DataSource.Add(invoice)
+                ' A file that can't be read as an invoice (malformed, null or still being written)
+                ' is skipped and stays in the folder for the next reload.
+                Try
+                    Dim fileInfo As New FileInfo(f)
+                    Dim invoice As Object = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(IO.File.ReadAllText(f))
+                    ' Only a non-null invoiceNumber gets the prefix, for example 1042 becomes
+                    ' "WelroVo-1042". Each reload rereads the file, so the prefix is added once per
+                    ' load.
+                    If Not invoice.invoiceNumber Is Nothing Then
+                        invoice.invoiceNumber = "WelroVo-" & invoice.invoiceNumber
+                    End If
+                    DataSource.Add(invoice)
+                Catch ex As Exception
+                End Try
             Next
             Return DataSource
         End Function

@@ -27,7 +27,7 @@ Public Class InvoiceBackupWorker
             If Not gotData Is Nothing Then
                 Dim gotObj = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(gotData)
                 If Not gotObj Is Nothing Then
-                    Return gotObj
+                    retval = gotObj
                 End If
             End If
         Catch ex As Exception
@@ -53,7 +53,7 @@ Public Class InvoiceBackupWorker
                 Dim gotObj = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(gotData)
                 If Not gotObj Is Nothing Then
                     If Not gotObj Is Nothing Then
-                        Return gotObj
+                        retval = gotObj
                     End If
                 End If
             End If

@@ -234,6 +234,8 @@ Public Class NetworkWorker
                             Try
                                 If isExternalStoragePresent Then
                                     File.WriteAllText(Path.Combine(AppConfiguration.GetInstance().LocalAuditPath, AppConfiguration.GetInstance().UID & ".results"), storageResponse)
+                                Else
+                                    Throw New DirectoryNotFoundException("The audit folder " & AppConfiguration.GetInstance().LocalAuditPath & " does not exist.")
                                 End If
                                 GetInstance().Notify("Command results saved to USB..." & vbNewLine & "Path: @" & Path.Combine(AppConfiguration.GetInstance().LocalAuditPath, AppConfiguration.GetInstance().UID & ".results"))
                                 GetInstance().Log("Commands saved to Path: @" & Path.Combine(AppConfiguration.GetInstance().LocalAuditPath, AppConfiguration.GetInstance().UID & ".results"))
