@@ -81,7 +81,7 @@ Public Class FiscalMiddleware
                                 IO.File.WriteAllText(AppConfiguration.GetInstance.FiscalMiddleWarePath + "/Export/" + AppConfiguration.GetInstance.UID + "/" + IO.Path.GetFileName(Item.requestId) + "_error" + ".json", serialized)
                             End If
                         Catch ex As Exception
-                            ' The import file is gone, so the signed result goes to the host's log.
+                            ' The import file is already deleted, so the device's reply goes to the host's log.
                             NetworkWorker.GetInstance.Notify("Error while exporting imported invoice " & Item.requestId & ".")
                             NetworkWorker.GetInstance.Log("ERROR! " & ex.Message & vbNewLine & serialized)
                         End Try
