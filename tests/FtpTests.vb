@@ -102,15 +102,14 @@ Public Class FtpTests
         Assert.False(Manager.DoesFolderExists(folder))
         Assert.True(Manager.CreateFolder(folder))
         Assert.True(Manager.DoesFolderExists(folder))
-        GlobalConfiguration.AppState.ftpPassword = "not-the-password"
-        Assert.False(Manager.DoesFolderExists(folder))
-        GlobalConfiguration.AppState.ftpPassword = New GlobalConfiguration.ApplicationState().ftpPassword
         Dim local = Path.Combine(Servers.Folder, "notes.txt")
         File.WriteAllText(local, "release notes")
         Dim target As String = Manager.UploadFile(local, "notes.txt", "3.0", "Placeholder", "Docs", "", "uid-2")
         Assert.Equal("ftp://127.0.0.1:12121/Placeholder/Docs/My4w/uid-2/notes.txt", target)
         Assert.Equal("release notes", File.ReadAllText(Path.Combine(Servers.Folder, "ftp/Placeholder/Docs/My4w/uid-2/notes.txt")))
         Assert.Equal("ftp://127.0.0.1:12121/Placeholder/Docs/My4w/uid-3/data.zip", Manager.UploadFile(local, "", "3.0", "Placeholder", "Docs", "notes", "uid-3"))
+        GlobalConfiguration.AppState.ftpPassword = "not-the-password"
+        Assert.False(Manager.DoesFolderExists(folder))
     End Sub
 
     <Fact>
