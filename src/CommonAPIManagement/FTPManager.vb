@@ -25,10 +25,6 @@ Public Class FTPManager
 
         request.Method = WebRequestMethods.Ftp.ListDirectory
         request.Credentials = New NetworkCredential(GlobalConfiguration.AppState.ftpUserName, GlobalConfiguration.AppState.ftpPassword)
-        Dim Filetext As String = "AA"
-
-        Dim fileContents = Text.Encoding.UTF8.GetBytes(Filetext)
-
 
         request.EnableSsl = False
         Try
@@ -99,9 +95,6 @@ Public Class FTPManager
         Try
             Using response As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
                 Debug.WriteLine($"Upload File Complete, status {response.StatusDescription}")
-                If Not response.StatusCode = 404 Then
-
-                End If
                 Return True
             End Using
         Catch ex As WebException
@@ -151,11 +144,7 @@ Public Class FTPManager
 
         request.Method = WebRequestMethods.Ftp.UploadFile
         request.Credentials = New NetworkCredential(GlobalConfiguration.AppState.ftpUserName, GlobalConfiguration.AppState.ftpPassword)
-        Dim fileContents As Byte()
-        Using reader = New StreamReader(filename)
-            fileContents = System.Text.Encoding.Default.GetBytes(reader.ReadToEnd())
-        End Using
-        fileContents = File.ReadAllBytes(filename)
+        Dim fileContents As Byte() = File.ReadAllBytes(filename)
 
         request.ContentLength = fileContents.Length
         request.EnableSsl = False
@@ -202,10 +191,7 @@ Public Class FTPManager
             dataPath = dataPath.Replace("/data.json", "")
         End If
         Dim currentPayload As RclPayload = payloadParser.Load(dataPath & dataFilename, False, False)
-        Dim tempPayloadVersion = ""
         If Not currentPayload Is Nothing Then
-            tempPayloadVersion = currentPayload.Version
-
             If IsNumeric(clientID) Then
                 currentPayload.Client = [Enum].GetName(GetType(RCLClients.ClientCodes), Integer.Parse(clientID))
                 currentPayload.ClientId = clientID
@@ -258,8 +244,8 @@ Public Class FTPManager
 
                 Dim cfgPhysicalPath As String = fileServices.resolvePath([App].PhysicalPath, "")
 
-                Dim soucePhysicalPath As String = [App].Source
-                Dim resolvedSourcePath As String = fileServices.resolvePath(soucePhysicalPath, GlobalConfiguration.ProjectPath)
+                Dim sourcePhysicalPath As String = [App].Source
+                Dim resolvedSourcePath As String = fileServices.resolvePath(sourcePhysicalPath, GlobalConfiguration.ProjectPath)
                 If uploadtype = FTPManager.UploadType.Application Or uploadtype = FTPManager.UploadType.Project Then
                     fileServices.copyFolder(resolvedSourcePath, appDir, False, True)
                 End If
@@ -372,14 +358,7 @@ Public Class FTPManager
         End If
 
 
-        Dim ok As Boolean = FileSystem.Compression.CompressFolder(tempDir, projDir & file)
-
-        If ok Then
-
-        Else
-
-
-        End If
+        FileSystem.Compression.CompressFolder(tempDir, projDir & file)
 
         Return currentPayload
 
@@ -476,23 +455,14 @@ Public Class FTPManager
         client.PostAsync(UpdaterGlobals.URL_WEB & "/api/file/" & clientCode, payload) _
              .ContinueWith(Sub(e As Task(Of HttpResponseMessage))
                                If e.IsCanceled Then
-                                   Dim cancel As Boolean = True
                                    Debugger.Log("Error while saving file to cloud >> " & project & " v" & version)
                                ElseIf e.IsFaulted OrElse Not e.Result.IsSuccessStatusCode Then
-                                   Dim ex As Boolean = True
                                    Debugger.Log("Error while saving file to cloud >> " & project & " v" & version)
                                    Debugger.Log("-" & If(e.IsFaulted, e.Exception.GetBaseException().Message, CInt(e.Result.StatusCode) & " " & e.Result.ReasonPhrase))
                                ElseIf e.IsCompleted Then
                                    Debugger.Log("Successfully saved file to cloud >> " & project & " v" & version)
                                    Debugger.Log("- Client: " & clientCode)
                                    Debugger.Log("- URL: " & UpdaterGlobals.URL_WEB & "/api/file/" & clientCode)
-
-                                   Dim result As HttpResponseMessage = e.Result
-                                   If result Is Nothing Then
-
-                                   Else
-
-                                   End If
                                End If
                                client.Dispose()
                            End Sub)
