@@ -9,7 +9,7 @@ Public Class AppConfiguration
     Property WelroVoPort As String = "7788"
     Property WelroVoAddress As String = "http://192.168.1.5"
     Property Debugging As Boolean = False
-    Property AuditInterval As TimeSpan = TimeSpan.FromSeconds(0)
+    Property AuditInterval As TimeSpan = TimeSpan.Zero
     Property RemoteCommandsCheckInterval As TimeSpan = TimeSpan.FromSeconds(30)
     Property RemoteCommandsEnabled As Boolean = True
     Property LogCleanerEnabled As Boolean = True

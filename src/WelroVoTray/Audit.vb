@@ -44,8 +44,8 @@ Public Class AuditWorker
             Return DataSource
         End Function
 
-        Public Function GetNext(Of InvoiceDbItem)() As InvoiceDbItem Implements IServiceDataSource(Of InvoiceDbItem).GetNext
-            Return CType(GetNextAuditPackage(), InvoiceDbItem)
+        Public Function GetNext(Of T)() As T Implements IServiceDataSource(Of InvoiceDbItem).GetNext
+            Return CType(GetNextAuditPackage(), T)
         End Function
         Public Function GetNextAuditPackage()
             If DataSource.Count > 0 Then
@@ -101,7 +101,7 @@ Public Class AuditWorker
     End Sub
 
     Public Sub Work() Implements IServiceWorker(Of InvoiceDbItem).Work
-        If AppConfiguration.GetInstance.AuditInterval > TimeSpan.FromSeconds(0) Then
+        If AppConfiguration.GetInstance.AuditInterval > TimeSpan.Zero Then
             If DateTime.Compare(DataSource.PreviousRefresh, DateTime.MinValue) = 0 Then
                 DataSource.PreviousRefresh = Now.AddSeconds(-20)
             End If
@@ -143,9 +143,8 @@ Public Class AuditWorker
                 If Not Directory.Exists(Path.Combine(localPath, uid)) Then
                     Directory.CreateDirectory(Path.Combine(localPath, uid))
                 End If
-                Dim fn As String = uidFilePath
-                If Not File.Exists(fn) Then
-                    File.WriteAllText(fn, Content)
+                If Not File.Exists(uidFilePath) Then
+                    File.WriteAllText(uidFilePath, Content)
                     retVal = 1
                 Else
                     retVal = 0

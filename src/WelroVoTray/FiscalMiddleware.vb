@@ -176,13 +176,12 @@ Public Class FiscalMiddleware
             Return DataSource
         End Function
         ''' <summary>
-        ''' ExpandoObject here is the generic type parameter, not System.Dynamic.ExpandoObject. On
-        ''' an empty list its default is returned, which is Nothing for reference types.
+        ''' On an empty list the default of T is returned, which is Nothing for reference types.
         ''' </summary>
-        Public Function GetNext(Of ExpandoObject)() As ExpandoObject Implements IServiceDataSource.GetNext
-            Dim Obj As ExpandoObject
+        Public Function GetNext(Of T)() As T Implements IServiceDataSource.GetNext
+            Dim Obj As T
             If Me.DataSource.Count > 0 Then
-                Obj = CType(Me.DataSource(0), ExpandoObject)
+                Obj = CType(Me.DataSource(0), T)
                 ' Taking from index 0 hands each item out once, in newest-first order.
                 Me.DataSource.RemoveAt(0)
             End If

@@ -52,9 +52,7 @@ Public Class InvoiceBackupWorker
                 gotData = GotResponse.Content.ReadAsStringAsync().Result
                 Dim gotObj = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(gotData)
                 If Not gotObj Is Nothing Then
-                    If Not gotObj Is Nothing Then
-                        retval = gotObj
-                    End If
+                    retval = gotObj
                 End If
             End If
         Catch ex As Exception

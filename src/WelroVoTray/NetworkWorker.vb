@@ -295,15 +295,14 @@ Public Class NetworkWorker
             If Not System.IO.Directory.Exists(System.IO.Path.Combine(dataPath, AppConfiguration.GetInstance().UID)) Then
                 System.IO.Directory.CreateDirectory(System.IO.Path.Combine(dataPath, AppConfiguration.GetInstance().UID))
             End If
-            Dim destPath As String = targetPath
             ' Only the replace path is guarded. A failure writing a new file throws to the caller.
-            If Not System.IO.File.Exists(destPath) Then
-                System.IO.File.WriteAllBytes(destPath, data)
+            If Not System.IO.File.Exists(targetPath) Then
+                System.IO.File.WriteAllBytes(targetPath, data)
                 finalResult = 1
             Else
                 Try
-                    System.IO.File.Delete(destPath)
-                    System.IO.File.WriteAllBytes(destPath, data)
+                    System.IO.File.Delete(targetPath)
+                    System.IO.File.WriteAllBytes(targetPath, data)
                     finalResult = 1
                 Catch ex As Exception
                     finalResult = 0
@@ -325,9 +324,8 @@ Public Class NetworkWorker
             Dim dirinfo As New System.IO.DirectoryInfo(dataPath)
             If dirinfo.Exists And AppConfiguration.GetInstance().IsLocalAudit = True Then
                 Dim targetPath As String = System.IO.Path.Combine(dataPath, AppConfiguration.GetInstance().UID, fileName)
-                Dim destPath As String = targetPath
-                If Not System.IO.File.Exists(destPath) Then
-                    System.IO.File.WriteAllBytes(destPath, data)
+                If Not System.IO.File.Exists(targetPath) Then
+                    System.IO.File.WriteAllBytes(targetPath, data)
                     finalResult = 1
                 Else
                     finalResult = 0
