@@ -66,15 +66,15 @@ Public Class NotificationWindow
     Public Property CurrentTitle As String = ""
     Public Property CurrentIcon As ToolTipIcon = ToolTipIcon.Info
 
-    Public Sub SetNotifyIcon(e As Icon)
-        Me.NotifyIcon1.Icon = e
+    Public Sub SetNotifyIcon(icon As Icon)
+        Me.NotifyIcon1.Icon = icon
     End Sub
-    Public Sub SetNotifyIconTitle(e As String)
+    Public Sub SetNotifyIconTitle(title As String)
         ' NotifyIcon.Text throws ArgumentException for strings longer than 63 characters.
-        Me.Text = e
-        Me.NotifyIcon1.Text = e
+        Me.Text = title
+        Me.NotifyIcon1.Text = title
     End Sub
-    Public Sub New(x As ToolStripItemCollection)
+    Public Sub New(menuItems As ToolStripItemCollection)
         ' This call is required by the designer.
         InitializeComponent()
         NotifyIcon1.Icon = Information
@@ -82,12 +82,9 @@ Public Class NotificationWindow
         ' Add any initialization after the InitializeComponent() call.
         ContextMenuStrip1.Items.Clear()
 
-        Dim y As New ToolStripMenuItem()
-        Dim z As New ContextMenu()
-
-        ' Adding an item takes it out of its old owner's collection, so x is copied first.
-        For Each s In x.Cast(Of ToolStripItem)().ToArray()
-            ContextMenuStrip1.Items.Add(s)
+        ' Adding an item takes it out of its old owner's collection, so menuItems is copied first.
+        For Each item In menuItems.Cast(Of ToolStripItem)().ToArray()
+            ContextMenuStrip1.Items.Add(item)
         Next
     End Sub
     Public Sub New()
