@@ -9,11 +9,14 @@ Public Class FormsTests
 
     <Fact>
     Public Sub OpensWithTrayIconAndTheDesignerMenuOrTheItemsHandedIn()
+        Dim iconDisposed = False
         Using window As New NotificationWindow
+            AddHandler window.NotifyIcon1.Disposed, Sub() iconDisposed = True
             Assert.True(window.NotifyIcon1.Visible)
             Assert.NotNull(window.NotifyIcon1.Icon)
             Assert.Equal({"Services", "Exit"}, window.ContextMenuStrip1.Items.Cast(Of ToolStripItem).Select(Function(z) z.Text))
         End Using
+        Assert.True(iconDisposed)
         Dim strip As New ContextMenuStrip
         strip.Items.Add("Open")
         strip.Items.Add("Quit")

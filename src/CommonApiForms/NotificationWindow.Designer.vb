@@ -8,6 +8,7 @@ Partial Class NotificationWindow
         Try
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
+                NotifyIcon1.Dispose()
             End If
         Finally
             MyBase.Dispose(disposing)
